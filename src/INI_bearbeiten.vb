@@ -26,9 +26,9 @@ Module INI_bearbeiten
         Dim Zw As String = Space(600)
         Dim Zw2 As String
         Dim RetVal As Integer
-        ' With a null default, a missing key makes the call copy nothing and return 0, which leads
+        ' With an empty default, a missing key makes the call copy nothing and return 0, which leads
         ' to DefaultValue below.
-        RetVal = GetPrivateProfileString(Sect, Key, vbNullString, Zw, Len(Zw), Path)
+        RetVal = GetPrivateProfileString(Sect, Key, "", Zw, Len(Zw), Path)
         ' RetVal counts the characters copied without the terminator. This trims the space padding
         ' and the null.
         Zw2 = Left(Zw, RetVal)

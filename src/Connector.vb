@@ -612,11 +612,11 @@ DATAERROR3:
         DataHwnd = DummyHwnd
         If DummyHwnd Then
             Form1.SetConnector(Nothing)
-            Form1.Close()
             vContacts = ""
             vSimContacts = ""
             HWND = MyPhoneExplorerWindow()
             If HWND <> 0 Then SendDataMessage(HWND, "UNREGISTER")
+            Form1.Close()
             MySettings.SetStringValue("Software\MyPhoneExplorer", "Test", "Connector Terminated at: " & Now() & " " & HWND & "/" & DataHwnd)
         End If
     End Sub

@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Writes a phone manager profile into a new temporary folder and points the registry's Database
 ''' value at it, as the manager leaves them for the connector.
@@ -45,5 +47,17 @@ Module Profile
         "END:VCARD" & vbCrLf
 
     Public Const PhonebookList As String = "Anna Apfel [0172];M|Anna Apfel [03099];H|Hans Müller [0171123]"
+
+    ''' <summary>
+    ''' Turns Text into the connector's own profile format: each character xor the profile key, as
+    ''' two hex digits.
+    ''' </summary>
+    Public Function ProfileData(ByVal Text As String) As String
+        Const Key As String = "YOUR_PROFILE_KEY"
+        ProfileData = ""
+        For I As Integer = 0 To Text.Length - 1
+            ProfileData &= Hex(Asc(Text(I)) Xor Asc(Key(I Mod Key.Length))).PadLeft(2, "0"c)
+        Next
+    End Function
 
 End Module

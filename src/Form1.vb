@@ -52,8 +52,10 @@ Public Class Form1
     Public Function SendDataMessage(ByVal hWnd As IntPtr, ByVal Message As String) As Integer
         Dim hMem As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(Message.Length + 40)
         Dim cds As COPYDATASTRUCT
-        cds.lpData = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(Message)
-        cds.cbData = Message.Length
+        Dim Data() As Byte = StringToByteArray(Message)
+        cds.lpData = Runtime.InteropServices.Marshal.AllocHGlobal(Data.Length)
+        Runtime.InteropServices.Marshal.Copy(Data, 0, cds.lpData, Data.Length)
+        cds.cbData = Data.Length
         cds.dwData = 4
         Runtime.InteropServices.Marshal.StructureToPtr(cds, hMem, False)
         Dim result As Integer = SendMessage(hWnd, WM_COPYDATA, CType(Me.Handle, IntPtr), hMem)

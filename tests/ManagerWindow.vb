@@ -18,7 +18,9 @@ Public Class ManagerWindow
         MyBase.WndProc(m)
         If m.Msg = &H4A Then
             Sender = m.WParam.ToInt32
-            Received.Add(Marshal.PtrToStringAnsi(Marshal.ReadIntPtr(m.LParam, 2 * IntPtr.Size), Marshal.ReadInt32(m.LParam, IntPtr.Size)))
+            Dim Data(Marshal.ReadInt32(m.LParam, IntPtr.Size) - 1) As Byte
+            Marshal.Copy(Marshal.ReadIntPtr(m.LParam, 2 * IntPtr.Size), Data, 0, Data.Length)
+            Received.Add(Encoding.Default.GetString(Data))
         End If
     End Sub
 

@@ -71,9 +71,9 @@ Public Class WindowJobsTests
         Using Manager As New ManagerWindow
             Dim Gadget As Connector = Registered()
             Gadget.SendNewMessage("Anna [0171 123]", " ")
-            Gadget.SendNewMessage("Anna [0171 123]", "a" & vbCrLf & "b")
+            Gadget.SendNewMessage("Anna [0171 123]", "Grüße" & vbCrLf & "b")
             Assert.True(ManagerWindow.WaitFor(Function() Manager.Received.Count = 2))
-            Assert.Equal({"REGISTER", "NEWMESSAGE:0171123|a%nb"}, Manager.Received)
+            Assert.Equal({"REGISTER", "NEWMESSAGE:0171123|Grüße%nb"}, Manager.Received)
             Gadget.UnregisterGadget()
         End Using
     End Sub

@@ -8,32 +8,34 @@ Public Class clsRegistry
     ''' A missing key or value gives "".
     ''' </summary>
     Public Function GetStringValue(ByVal Key As String, ByVal Name As String) As String
-        Dim RegKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Key)
-        If RegKey Is Nothing Then Return ""
-        GetStringValue = CStr(RegKey.GetValue(Name, ""))
-        RegKey.Close()
+        Return CStr(GetValue(Key, Name, ""))
     End Function
 
     Public Sub SetStringValue(ByVal Key As String, ByVal Name As String, ByVal Value As String)
-        Dim RegKey As RegistryKey = Registry.CurrentUser.CreateSubKey(Key)
-        RegKey.SetValue(Name, Value, RegistryValueKind.String)
-        RegKey.Flush()
-        RegKey.Close()
+        SetValue(Key, Name, Value, RegistryValueKind.String)
     End Sub
 
     ''' <summary>
     ''' A missing key or value gives Default_Renamed.
     ''' </summary>
     Public Function GetNumericValue(ByVal Key As String, ByVal Name As String, ByVal Default_Renamed As Integer) As Integer
-        Dim RegKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Key)
-        If RegKey Is Nothing Then Return Default_Renamed
-        GetNumericValue = CInt(RegKey.GetValue(Name, Default_Renamed))
-        RegKey.Close()
+        Return CInt(GetValue(Key, Name, Default_Renamed))
     End Function
 
     Public Sub SetNumericValue(ByVal Key As String, ByVal Name As String, ByVal Value As Integer)
+        SetValue(Key, Name, Value, RegistryValueKind.DWord)
+    End Sub
+
+    Private Function GetValue(ByVal Key As String, ByVal Name As String, ByVal Default_Renamed As Object) As Object
+        Dim RegKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Key)
+        If RegKey Is Nothing Then Return Default_Renamed
+        GetValue = RegKey.GetValue(Name, Default_Renamed)
+        RegKey.Close()
+    End Function
+
+    Private Sub SetValue(ByVal Key As String, ByVal Name As String, ByVal Value As Object, ByVal Kind As RegistryValueKind)
         Dim RegKey As RegistryKey = Registry.CurrentUser.CreateSubKey(Key)
-        RegKey.SetValue(Name, Value, RegistryValueKind.DWord)
+        RegKey.SetValue(Name, Value, Kind)
         RegKey.Flush()
         RegKey.Close()
     End Sub

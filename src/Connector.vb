@@ -344,6 +344,7 @@ DATAERROR:
             If UBound(Lines) < 1 Then
                 GoTo DATAERROR3
             End If
+            If Lines(UBound(Lines)) = "" Then ReDim Preserve Lines(UBound(Lines) - 1)
             Dim t As String()
             ReDim t(UBound(Lines))
             For I = 0 To UBound(Lines)
@@ -617,6 +618,7 @@ DATAERROR3:
             HWND = MyPhoneExplorerWindow()
             If HWND <> 0 Then SendDataMessage(HWND, "UNREGISTER")
             Form1.Close()
+            DummyHwnd = 0
             MySettings.SetStringValue("Software\MyPhoneExplorer", "Test", "Connector Terminated at: " & Now() & " " & HWND & "/" & DataHwnd)
         End If
     End Sub

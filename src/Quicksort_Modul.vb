@@ -12,7 +12,7 @@ Module Quicksort_Modul
         If StartIdx = 0 Then StartIdx = LBound(vArray)
         If EndIdx = 0 Then EndIdx = UBound(vArray)
         If StartIdx >= EndIdx And StartIdx = 1 Then Exit Sub
-        If StartIdx = 0 And EndIdx = 0 Then Exit Sub
+        If StartIdx = 0 And EndIdx <= 0 Then Exit Sub
 
         Dim pvtIdx As Integer
         pvtIdx = StartIdx

@@ -52,7 +52,7 @@ EXIT_CATCH:
         On Error GoTo EXIT_CATCH
         Dim f As Short = FreeFile()
         FileOpen(f, sFilename, OpenMode.Output)
-        PrintLine(f, sLines)
+        Print(f, sLines)
         FileClose(f)
         Return True
 EXIT_CATCH:

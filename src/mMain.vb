@@ -66,10 +66,10 @@ ReturnError:
         pLng = Replace(pLng, "&", "") 'Hotkeys entfernen
     End Function
 
-    Public Function VarPtr(ByVal e As Object) As Integer
+    Public Function VarPtr(ByVal e As Object) As IntPtr
         ' The pin is released before returning, so the object may move after its address is read.
         Dim GC As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        Dim GC2 As Integer = GC.AddrOfPinnedObject.ToInt32
+        Dim GC2 As IntPtr = GC.AddrOfPinnedObject
         GC.Free()
         Return GC2
     End Function

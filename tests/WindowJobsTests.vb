@@ -47,10 +47,15 @@ Public Class WindowJobsTests
     End Sub
 
     <Fact>
-    Public Sub UnregisterGadgetTellsTheManager()
+    Public Sub UnregisterGadgetTellsTheManagerAndTheConnectorCanRegisterAgain()
         Using Manager As New ManagerWindow
-            Registered().UnregisterGadget()
+            Dim Gadget As Connector = Registered()
+            Gadget.UnregisterGadget()
             Assert.True(ManagerWindow.WaitFor(Function() Manager.Received.Contains("UNREGISTER")))
+            Assert.True(Gadget.RegisterGadget())
+            Assert.True(ManagerWindow.WaitFor(Function() Manager.Received.Count = 3))
+            Assert.Equal({"REGISTER", "UNREGISTER", "REGISTER"}, Manager.Received)
+            Gadget.UnregisterGadget()
         End Using
     End Sub
 

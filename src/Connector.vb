@@ -550,7 +550,7 @@ DATAERROR3:
         End If
     End Sub
     Public Sub UnregisterGadget()
-        Class_Terminate_Renamed()
+        Class_Terminate()
     End Sub
 
     Private Form1 As Form1
@@ -605,7 +605,7 @@ DATAERROR3:
 #End Region
 
 #Region " Private"
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         Dim HWND As Integer
         Dim DataHwnd As Integer
         Dim MySettings As New clsRegistry

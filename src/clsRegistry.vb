@@ -16,20 +16,20 @@ Public Class clsRegistry
     End Sub
 
     ''' <summary>
-    ''' A missing key or value gives Default_Renamed.
+    ''' A missing key or value gives DefaultValue.
     ''' </summary>
-    Public Function GetNumericValue(ByVal Key As String, ByVal Name As String, ByVal Default_Renamed As Integer) As Integer
-        Return CInt(GetValue(Key, Name, Default_Renamed))
+    Public Function GetNumericValue(ByVal Key As String, ByVal Name As String, ByVal DefaultValue As Integer) As Integer
+        Return CInt(GetValue(Key, Name, DefaultValue))
     End Function
 
     Public Sub SetNumericValue(ByVal Key As String, ByVal Name As String, ByVal Value As Integer)
         SetValue(Key, Name, Value, RegistryValueKind.DWord)
     End Sub
 
-    Private Function GetValue(ByVal Key As String, ByVal Name As String, ByVal Default_Renamed As Object) As Object
+    Private Function GetValue(ByVal Key As String, ByVal Name As String, ByVal DefaultValue As Object) As Object
         Dim RegKey As RegistryKey = Registry.CurrentUser.OpenSubKey(Key)
-        If RegKey Is Nothing Then Return Default_Renamed
-        GetValue = RegKey.GetValue(Name, Default_Renamed)
+        If RegKey Is Nothing Then Return DefaultValue
+        GetValue = RegKey.GetValue(Name, DefaultValue)
         RegKey.Close()
     End Function
 

@@ -12,10 +12,10 @@ Module mMain
     ''' Returns the text between the first StartChar and the next EndChar, so a"bc"d gives bc. A
     ''' missing EndChar raises an error, and the result is Nothing.
     ''' </summary>
-    Public Function GetFirstvalue(ByRef STR_Renamed As String, Optional ByRef StartChar As String = """", Optional ByRef EndChar As String = """") As String
+    Public Function GetFirstvalue(ByRef Source As String, Optional ByRef StartChar As String = """", Optional ByRef EndChar As String = """") As String
         On Error GoTo ReturnError
         Dim TempStr As String
-        TempStr = STR_Renamed
+        TempStr = Source
         TempStr = Right(TempStr, Len(TempStr) - InStr(1, TempStr, StartChar))
         TempStr = Left(TempStr, InStr(1, TempStr, EndChar) - Len(EndChar))
         GetFirstvalue = TempStr
@@ -27,11 +27,11 @@ ReturnError:
     ''' Skips three delimiters and returns the text up to the fourth, so "a","b" gives b. With fewer
     ''' than three delimiters it returns "".
     ''' </summary>
-    Public Function GetSecondvalue(ByRef STR_Renamed As String, Optional ByRef Delimeter As String = """") As String
+    Public Function GetSecondvalue(ByRef Source As String, Optional ByRef Delimeter As String = """") As String
         On Error GoTo ReturnError
         Dim TempPos As Short, iPos As Short
         Dim TempStr As String
-        TempStr = STR_Renamed
+        TempStr = Source
         For iPos = 0 To 2
             TempPos = InStr(1, TempStr, Delimeter)
             If TempPos <> 0 Then
@@ -53,16 +53,16 @@ ReturnError:
     ''' The language file path is cached in mFile after the first success. If the file is missing,
     ''' mFile is reset so the next call looks again.
     ''' </summary>
-    Public Function pLng(ByRef Key As String, ByRef Section As String, ByRef Default_Renamed As String) As String
+    Public Function pLng(ByRef Key As String, ByRef Section As String, ByRef DefaultText As String) As String
         Dim reg As New clsRegistry
         If mFile = "" Then
             ' The file is the Language value inside the "languages" folder next to the registered
             ' executable.
             mFile = GetPath(reg.GetStringValue("Software\MyPhoneExplorer", "PathToExe")) & "\languages\" & reg.GetStringValue("Software\MyPhoneExplorer", "Language")
-            If FileExists(mFile) = False Then pLng = Default_Renamed : mFile = "" : Exit Function
+            If FileExists(mFile) = False Then pLng = DefaultText : mFile = "" : Exit Function
         End If
-        pLng = INI_bearbeiten.INIGetValue(mFile, Section, Key, Default_Renamed)
-        If pLng = "" Then pLng = Default_Renamed
+        pLng = INI_bearbeiten.INIGetValue(mFile, Section, Key, DefaultText)
+        If pLng = "" Then pLng = DefaultText
         pLng = Replace(pLng, "&", "") 'Hotkeys entfernen
     End Function
 

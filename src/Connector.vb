@@ -220,19 +220,19 @@ Public Class Connector
     End Property
     Public ReadOnly Property Contacts() As String
         Get
-            Dim t2() As String
+            Dim Entries() As String
             Dim cntr As Integer
             Dim SplittedLine() As String
             Dim CurName As String
             Dim I As Integer
             Dim CurNumber As String
-            Dim TelType As Short
+            Dim NumberCount As Short
             Dim DataBase As String
             Dim MySettings As New clsRegistry
-            Dim Pass, LastUser, ReadErr, CurType As String
+            Dim Pass, LastUser, ReadErr, FirstType, CurType As String
             CurName = ""
             Pass = ""
-            CurType = ""
+            FirstType = ""
             ReadErr = ""
             MySettings.SetStringValue("Software\MyPhoneExplorer", "Test", "get Contacts: " & Now())
             DataBase = MySettings.GetStringValue("Software\MyPhoneExplorer", "Database")
@@ -260,12 +260,12 @@ Public Class Connector
                 If UBound(Lines) < 1 Then
                     ReadErr = "No lines in File " & Lines(0)
                 Else
-                    ReDim t2(UBound(Lines))
+                    ReDim Entries(UBound(Lines))
                     For I = 0 To UBound(Lines)
                         If InStr(1, Lines(I), ":") Then
                             If Lines(I) Like "N:*" Or Lines(I) Like "N;*" Then
-                                TelType = 0
-                                CurType = ""
+                                NumberCount = 0
+                                FirstType = ""
                                 CurName = ""
                                 SplittedLine = Split(Decodeline(Lines(I)), ";")
                                 If UBound(SplittedLine) > 0 Then
@@ -274,40 +274,40 @@ Public Class Connector
                                     CurName = SplittedLine(0)
                                 End If
                             ElseIf Lines(I) Like "TEL:*" Or Lines(I) Like "TEL;*" Then
-                                CurNumber = ""
-                                DataBase = Replace(Decodeline(Lines(I)), " ", "")
-                                If DataBase <> "" And CurName <> "" Then
-                                    TelType = TelType + 1
+                                CurType = ""
+                                CurNumber = Replace(Decodeline(Lines(I)), " ", "")
+                                If CurNumber <> "" And CurName <> "" Then
+                                    NumberCount = NumberCount + 1
                                     cntr = cntr + 1
-                                    t2(cntr) = CurName & " [" & DataBase & "]"
+                                    Entries(cntr) = CurName & " [" & CurNumber & "]"
                                     If Len(Lines(I)) > 7 Then
                                         Select Case Mid(Lines(I), 4, 4)
                                             Case ";CEL"
-                                                CurNumber = ";M"
+                                                CurType = ";M"
                                             Case ";HOM"
-                                                CurNumber = ";H"
+                                                CurType = ";H"
                                             Case ";WOR"
-                                                CurNumber = ";W"
+                                                CurType = ";W"
                                             Case ";FAX"
-                                                CurNumber = ";F"
+                                                CurType = ";F"
                                         End Select
                                     End If
-                                    If TelType = 1 Then
-                                        CurType = CurNumber
-                                    ElseIf TelType = 2 Then
-                                        t2(cntr - 1) = t2(cntr - 1) & CurType
-                                        t2(cntr) = t2(cntr) & CurNumber
+                                    If NumberCount = 1 Then
+                                        FirstType = CurType
+                                    ElseIf NumberCount = 2 Then
+                                        Entries(cntr - 1) = Entries(cntr - 1) & FirstType
+                                        Entries(cntr) = Entries(cntr) & CurType
                                     Else
-                                        t2(cntr) = t2(cntr) & CurNumber
+                                        Entries(cntr) = Entries(cntr) & CurType
                                     End If
                                 End If
                             End If
                         End If
                     Next
                     If cntr > -1 Then
-                        ReDim Preserve t2(cntr)
-                        QuickSort(t2, 0, 0, True)
-                        vContacts = Join(t2, "|")
+                        ReDim Preserve Entries(cntr)
+                        QuickSort(Entries, 0, 0, True)
+                        vContacts = Join(Entries, "|")
                         MySettings.SetStringValue("Software\MyPhoneExplorer", "Test", "Contacts(v4) read at: " & Now() & " LenData=" & Len(vContacts) & " LenLines=" & UBound(Lines))
                         Return vContacts
                     End If
@@ -345,8 +345,8 @@ DATAERROR:
                 GoTo DATAERROR3
             End If
             If Lines(UBound(Lines)) = "" Then ReDim Preserve Lines(UBound(Lines) - 1)
-            Dim t As String()
-            ReDim t(UBound(Lines))
+            Dim Entries As String()
+            ReDim Entries(UBound(Lines))
             For I = 0 To UBound(Lines)
                 Number = GetSecondvalue(Lines(I), Chr(34))
                 Name = GetFirstvalue(Lines(I), Chr(34), Chr(34))
@@ -369,10 +369,10 @@ DATAERROR:
                     Case Else
                         CurType = ""
                 End Select
-                t(I) = Trim(Number) & " [" & Trim(Name) & "]" & CurType
+                Entries(I) = Trim(Number) & " [" & Trim(Name) & "]" & CurType
             Next
-            QuickSort(t, 0, 0, True)
-            vSimContacts = Join(t, "|")
+            QuickSort(Entries, 0, 0, True)
+            vSimContacts = Join(Entries, "|")
             MySettings.SetStringValue("Software\MyPhoneExplorer", "Test", "SimContacts read at: " & Now() & " LenData=" & Len(vSimContacts) & " LenLines=" & UBound(Lines))
             Return vSimContacts
 DATAERROR3:
@@ -624,28 +624,28 @@ DATAERROR3:
     End Sub
 
     Private Function Crypt(ByRef Inp As String, Optional ByRef Key As String = "YOUR_PROFILE_KEY", Optional ByRef Encrypt As Boolean = True) As String
-        Dim Schranz As String
-        Dim Schmarrn As Integer
+        Dim HexByte As String
+        Dim CryptByte As Integer
         Dim Zaehler As Short
         Dim Out As String
-        Dim K2, VBT As Integer
+        Dim KeyByte, PlainByte As Integer
         Dim KeyCounter As Short
         Out = ""
         For Zaehler = 1 To Len(Inp)
             KeyCounter = KeyCounter + 1
             If KeyCounter > Len(Key) Then KeyCounter = 1
-            K2 = Asc(Mid(Key, KeyCounter, 1))
+            KeyByte = Asc(Mid(Key, KeyCounter, 1))
             If Encrypt Then
-                VBT = Asc(Mid(Inp, Zaehler, 1))
-                Schmarrn = VBT Xor K2
-                Schranz = Hex(Schmarrn)
-                If Len(Schranz) < 2 Then Schranz = "0" & Schranz
-                Out = Out & Schranz
+                PlainByte = Asc(Mid(Inp, Zaehler, 1))
+                CryptByte = PlainByte Xor KeyByte
+                HexByte = Hex(CryptByte)
+                If Len(HexByte) < 2 Then HexByte = "0" & HexByte
+                Out = Out & HexByte
             Else
                 If Zaehler > Len(Inp) \ 2 Then Exit For
-                Schmarrn = CByte("&H" & Mid(Inp, Zaehler * 2 - 1, 2))
-                VBT = Schmarrn Xor K2
-                Out = Out & Chr(VBT)
+                CryptByte = CByte("&H" & Mid(Inp, Zaehler * 2 - 1, 2))
+                PlainByte = CryptByte Xor KeyByte
+                Out = Out & Chr(PlainByte)
             End If
         Next
         Crypt = Out

@@ -68,10 +68,10 @@ ReturnError:
 
     Public Function VarPtr(ByVal e As Object) As IntPtr
         ' The pin is released before returning, so the object may move after its address is read.
-        Dim GC As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        Dim GC2 As IntPtr = GC.AddrOfPinnedObject
-        GC.Free()
-        Return GC2
+        Dim Pin As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
+        Dim Address As IntPtr = Pin.AddrOfPinnedObject
+        Pin.Free()
+        Return Address
     End Function
 
     Public Function StringToByteArray(ByRef str As String) As Byte()

@@ -58,7 +58,7 @@ Public Class Form1
         cds.cbData = Data.Length
         cds.dwData = 4
         Runtime.InteropServices.Marshal.StructureToPtr(cds, hMem, False)
-        Dim result As Integer = SendMessage(hWnd, WM_COPYDATA, CType(Me.Handle, IntPtr), hMem)
+        Dim result As Integer = SendMessage(hWnd, WM_COPYDATA, Me.Handle, hMem)
         Runtime.InteropServices.Marshal.FreeHGlobal(cds.lpData)
         Runtime.InteropServices.Marshal.FreeHGlobal(hMem)
         Return result

@@ -14,7 +14,7 @@ Module INI_bearbeiten
 
     Public Sub INISetValue(ByVal Path As String, ByVal Sect As String, ByVal Key As String, ByVal Value As String)
         ' The result is discarded, so a failed write goes unreported.
-        Dim RetVal As Integer = WritePrivateProfileString(Sect, Key, Value, Path)
+        WritePrivateProfileString(Sect, Key, Value, Path)
     End Sub
 
     ''' <summary>
@@ -23,19 +23,19 @@ Module INI_bearbeiten
     ''' </summary>
     Public Function INIGetValue(ByVal Path As String, ByVal Sect As String, ByVal Key As String, Optional ByRef DefaultValue As String = "") As String
         On Error GoTo ReturnError
-        Dim Zw As String = Space(600)
-        Dim Zw2 As String
+        Dim Buffer As String = Space(600)
+        Dim Result As String
         Dim RetVal As Integer
         ' With an empty default, a missing key makes the call copy nothing and return 0, which leads
         ' to DefaultValue below.
-        RetVal = GetPrivateProfileString(Sect, Key, "", Zw, Len(Zw), Path)
+        RetVal = GetPrivateProfileString(Sect, Key, "", Buffer, Len(Buffer), Path)
         ' RetVal counts the characters copied without the terminator. This trims the space padding
         ' and the null.
-        Zw2 = Left(Zw, RetVal)
-        If Zw2 = "" Then
+        Result = Left(Buffer, RetVal)
+        If Result = "" Then
             INIGetValue = DefaultValue
         Else
-            INIGetValue = Zw2
+            INIGetValue = Result
         End If
         Exit Function
 ReturnError:
